@@ -1,0 +1,69 @@
+Imports System.Text.Json.Serialization
+Imports GallaTor.Domain.Entities
+Imports Lordaren.Core
+Imports Lordaren.Core.Entities
+
+Namespace InterServices.Objets
+
+    ''' <summary>
+    ''' A third party: a farmer, or a herd (Cheptel). Its own address is the one it is known by.
+    ''' </summary>
+    <JsonDerivedType(GetType(Elevage.Objets.Arsoe.Cheptel), "Cheptel")>
+    Public Class Tiers
+        Implements IAdresse
+
+        Private _adresseFacturation As Adresse
+
+        Public Property IdTiers As String
+        Public Property NumeroTiers As NumeroTiers
+        Public Property CodeOctagri As String
+        Public Property Adresse As Adresse
+        ''' <summary>The mailing address, Nothing when the third party has none.</summary>
+        Public Property AdresseCourrier As Adresse
+        Public Property IdTiersActuel As String
+
+        ''' <summary>The billing address; its own address when it has none apart.</summary>
+        Public Property AdresseFacturation As Adresse
+            Get
+                Return If(_adresseFacturation, Adresse)
+            End Get
+            Set(value As Adresse)
+                _adresseFacturation = value
+            End Set
+        End Property
+
+        ''' <summary>The account's current holder; itself unless the account changed hands.</summary>
+        <JsonIgnore>
+        Public ReadOnly Property TiersActuel As Tiers
+
+        Public ReadOnly Property FormattedNumeroTiers As String
+            Get
+                Return NumeroTiers.ToString()
+            End Get
+        End Property
+
+        Public ReadOnly Property Destinataire1 As String Implements IAdresse.Destinataire1
+            Get
+                Return Adresse.Destinataire1
+            End Get
+        End Property
+
+        Public ReadOnly Property AdresseSeuleFormatted As String Implements IAdresse.AdresseSeuleFormatted
+            Get
+                Return Adresse.AdresseSeuleFormatted
+            End Get
+        End Property
+
+        Public ReadOnly Property CodePostalCommune As String Implements IAdresse.CodePostalCommune
+            Get
+                Return Adresse.CodePostalCommune
+            End Get
+        End Property
+
+        Friend Sub Lier(donnees As BaseDonnees)
+            _TiersActuel = If(IdTiersActuel Is Nothing, Me, donnees.TrouverTiers(IdTiersActuel))
+        End Sub
+
+    End Class
+
+End Namespace
