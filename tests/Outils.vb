@@ -32,9 +32,12 @@ Friend NotInheritable Class Lancement
         Me.Erreurs = erreurs.ToString()
     End Sub
 
-    ''' <summary>The copy printed for the entity of this rank in the run (1 for the first).</summary>
+    ''' <summary>
+    ''' The copy printed for the entity of this rank in the run (1 for the first), its
+    ''' no-break spaces read as spaces.
+    ''' </summary>
     Public Function Copie(document As String, numero As Integer) As String
-        Return File.ReadAllText(Path.Combine(Dossier, $"{document}_{numero:000}_1.txt"))
+        Return File.ReadAllText(Path.Combine(Dossier, $"{document}_{numero:000}_1.txt")).Replace(ChrW(&HA0), " "c).Replace(ChrW(&H202F), " "c)
     End Function
 
     Public Function Imprime(document As String, numero As Integer) As Boolean
