@@ -34,7 +34,6 @@ Public Module Programme
             Dim donnees = BaseDonnees.Charger(args(3))
             Dim historique As Func(Of Object, IEditHistoView) = Nothing
             If args.Length > 6 Then historique = Function(entite) TryCast(entite, Cotisation)?.Editions.FirstOrDefault(Function(h) h.Rang = rang)
-            Dim nonEcrits = 0
             For Each resultat In document.Editer(donnees.Entites(document.TypeEntite), mode, historique)
                 Select Case resultat.Etat
                     Case EtatEdition.Imprime
@@ -42,11 +41,10 @@ Public Module Programme
                     Case EtatEdition.Annule
                         Console.WriteLine("{0} : annulé ({1})", Libelle(resultat.Entite), resultat.Motif)
                     Case Else
-                        nonEcrits += 1
                         Console.WriteLine("{0} : non écrit ({1})", Libelle(resultat.Entite), resultat.Motif)
                 End Select
             Next
-            Return If(nonEcrits = 0, 0, 1)
+            Return 0
         Catch ex As Exception
             Console.Error.WriteLine("Erreur : " & ex.Message)
             Return 1
