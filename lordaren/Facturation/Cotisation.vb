@@ -110,11 +110,7 @@ Namespace Facturation.Objets
         ''' <summary>The selected lines subject to the CVO.</summary>
         Public ReadOnly Property CvoTotal As Montant
             Get
-                Dim total As New Montant
-                For Each article In ArticlesSelectionnes.Where(Function(a) a.HasCvo)
-                    total.Add(article.Net)
-                Next
-                Return total
+                Return Montant.Somme(ArticlesSelectionnes.Where(Function(a) a.HasCvo))
             End Get
         End Property
 

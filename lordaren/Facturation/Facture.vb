@@ -1,5 +1,4 @@
 Imports System.Text.Json.Serialization
-Imports GallaTor.Domain.Entities
 Imports GallaTor.Objets.References
 Imports Lordaren.Core
 Imports Lordaren.Core.Entities
@@ -12,13 +11,12 @@ Namespace Facturation.Objets
     ''' billing address.
     ''' </summary>
     Public Class Facture
-        Implements IAdresse
+        Inherits EntiteAdressee
 
         Public Property IdFacture As Integer
         Public Property IdTiers As String
         Public Property IdCotisation As Integer?
         Public Property IdAdhesion As String
-        Public Property Adresse As Adresse
         Public Property TypeFacture As String
         Public Property NumeroOrdre As String
         Public Property NumeroTitre As String
@@ -56,28 +54,6 @@ Namespace Facturation.Objets
                 Return Tiers.NumeroTiers
             End Get
         End Property
-
-#Region " IAdresse "
-
-        Public ReadOnly Property Destinataire1 As String Implements IAdresse.Destinataire1
-            Get
-                Return Adresse.Destinataire1
-            End Get
-        End Property
-
-        Public ReadOnly Property AdresseSeuleFormatted As String Implements IAdresse.AdresseSeuleFormatted
-            Get
-                Return Adresse.AdresseSeuleFormatted
-            End Get
-        End Property
-
-        Public ReadOnly Property CodePostalCommune As String Implements IAdresse.CodePostalCommune
-            Get
-                Return Adresse.CodePostalCommune
-            End Get
-        End Property
-
-#End Region
 
 #Region " Libellés "
 
@@ -154,11 +130,7 @@ Namespace Facturation.Objets
         ''' <summary>The lines subject to the CVO.</summary>
         Public ReadOnly Property CvoTotal As Montant
             Get
-                Dim total As New Montant
-                For Each article In Articles.Where(Function(a) a.HasCvo)
-                    total.Add(article.Net)
-                Next
-                Return total
+                Return Montant.Somme(Articles.Where(Function(a) a.HasCvo))
             End Get
         End Property
 
@@ -172,13 +144,11 @@ Namespace Facturation.Objets
         ''' Recalculates Net and the VAT groups from the lines.
         ''' </summary>
         Public Sub RecalculTotaux()
-            Dim total As New Montant
             GroupesTva.Clear()
             For Each article In Articles
-                total.Add(article.Net)
                 GroupesTva.AddArticle(article)
             Next
-            Net = total
+            Net = Montant.Somme(Articles)
         End Sub
 
 #End Region

@@ -16,6 +16,15 @@ Namespace Facturation.Objets
             Tva += montant.Tva
             Ttc += montant.Ttc
         End Sub
+
+        ''' <summary>The sum of the lines' Net.</summary>
+        Public Shared Function Somme(articles As IEnumerable(Of Article)) As Montant
+            Dim total As New Montant
+            For Each article In articles
+                total.Add(article.Net)
+            Next
+            Return total
+        End Function
     End Class
 
     ''' <summary>

@@ -1,5 +1,4 @@
 Imports System.Text.Json.Serialization
-Imports GallaTor.Domain.Entities
 Imports Lordaren.Core
 Imports Lordaren.Core.Entities
 
@@ -10,14 +9,13 @@ Namespace InterServices.Objets
     ''' </summary>
     <JsonDerivedType(GetType(Elevage.Objets.Arsoe.Cheptel), "Cheptel")>
     Public Class Tiers
-        Implements IAdresse
+        Inherits EntiteAdressee
 
         Private _adresseFacturation As Adresse
 
         Public Property IdTiers As String
         Public Property NumeroTiers As NumeroTiers
         Public Property CodeOctagri As String
-        Public Property Adresse As Adresse
         ''' <summary>The mailing address, Nothing when the third party has none.</summary>
         Public Property AdresseCourrier As Adresse
         Public Property IdTiersActuel As String
@@ -39,24 +37,6 @@ Namespace InterServices.Objets
         Public ReadOnly Property FormattedNumeroTiers As String
             Get
                 Return NumeroTiers.ToString()
-            End Get
-        End Property
-
-        Public ReadOnly Property Destinataire1 As String Implements IAdresse.Destinataire1
-            Get
-                Return Adresse.Destinataire1
-            End Get
-        End Property
-
-        Public ReadOnly Property AdresseSeuleFormatted As String Implements IAdresse.AdresseSeuleFormatted
-            Get
-                Return Adresse.AdresseSeuleFormatted
-            End Get
-        End Property
-
-        Public ReadOnly Property CodePostalCommune As String Implements IAdresse.CodePostalCommune
-            Get
-                Return Adresse.CodePostalCommune
             End Get
         End Property
 

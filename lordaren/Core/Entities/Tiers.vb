@@ -55,4 +55,31 @@ Namespace Core.Entities
         End Property
     End Class
 
+    ''' <summary>
+    ''' An entity known by its own address, which it gives as its IAdresse.
+    ''' </summary>
+    Public MustInherit Class EntiteAdressee
+        Implements IAdresse
+
+        Public Property Adresse As Adresse
+
+        Public ReadOnly Property Destinataire1 As String Implements IAdresse.Destinataire1
+            Get
+                Return Adresse.Destinataire1
+            End Get
+        End Property
+
+        Public ReadOnly Property AdresseSeuleFormatted As String Implements IAdresse.AdresseSeuleFormatted
+            Get
+                Return Adresse.AdresseSeuleFormatted
+            End Get
+        End Property
+
+        Public ReadOnly Property CodePostalCommune As String Implements IAdresse.CodePostalCommune
+            Get
+                Return Adresse.CodePostalCommune
+            End Get
+        End Property
+    End Class
+
 End Namespace
