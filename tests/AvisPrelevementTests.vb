@@ -40,6 +40,7 @@ Public Class AvisPrelevementTests
         Assert.False(run.Imprime(AvisFacture, 3))
         If annee = 2013 Then
             Assert.Contains("Tiers : 67111111 (OCT111)", herd)
+            Assert.Contains("n° 2014-201 - Titre n° T-201 du 10/03/2014 - Commande", herd)
             Assert.Contains("Compte prélevé : Banque du Ried n" & ChrW(&HFFFD) & " 10011 00022 0000333344 55.", herd)
             Assert.Contains("Compte prélevé : .", clait)
             Assert.True(run.Imprime(AvisFacture, 4))

@@ -70,6 +70,8 @@ Public Class BovinsTests
 
         Assert.Contains(vbLf & "2." & vbTab & "Votre tableau de bord I.P.G pour l" & R & "ann" & R & "e 2014.", run.Copie(Lettre, 4))
         Assert.DoesNotContain("Service I.P.G", run.Copie(Lettre, 1))
+        ' A herd with no mailing address apart gets its letter at its own address.
+        Assert.Contains("Cheptel 68600002" & vbLf & "GAEC DU SUNDGAU" & vbLf & "Ferme Sundgau", run.Copie(Lettre, 2))
         Dim brouillon As New Lancement(Lettre, 2015, "EditionBrouillonGGF", "bovins.json")
         Assert.DoesNotContain("imprimé", brouillon.Sortie)
         Dim refacto As New Lancement(Lettre, 2015, "EditionRefactoHistorique", "bovins.json", "0")

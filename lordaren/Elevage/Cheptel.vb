@@ -11,6 +11,18 @@ Namespace Elevage.Objets.Belterex
     ''' </summary>
     Public Class Cheptel
         Inherits Tiers
+
+        Private _adresseCourrier As Adresse
+
+        ''' <summary>The mailing address; the herd's own address when it has none apart.</summary>
+        Public Overrides Property AdresseCourrier As Adresse
+            Get
+                Return If(_adresseCourrier, Adresse)
+            End Get
+            Set(value As Adresse)
+                _adresseCourrier = value
+            End Set
+        End Property
     End Class
 
     ''' <summary>

@@ -17,7 +17,7 @@ Namespace InterServices.Objets
         Public Property NumeroTiers As NumeroTiers
         Public Property CodeOctagri As String
         ''' <summary>The mailing address, Nothing when the third party has none.</summary>
-        Public Property AdresseCourrier As Adresse
+        Public Overridable Property AdresseCourrier As Adresse
         Public Property IdTiersActuel As String
 
         ''' <summary>The billing address; its own address when it has none apart.</summary>
