@@ -223,7 +223,7 @@ Friend NotInheritable Class Doc_AppelCotisationTransfertDetteCvoFenbeLor
                         Call .TableauSetValeurCellule("Tableau_Articles", 2 + i, 2, article.TarifArticleLibelle)
                     Else
                         ' Observations go on a second line of the label, in parentheses.
-                        Call .TableauSetValeurCellule("Tableau_Articles", 2 + i, 2, "{0}\n({1})".ToFormatInvariant(article.TarifArticleLibelle, article.Observations))
+                        Call .TableauSetValeurCellule("Tableau_Articles", 2 + i, 2, ("{0}" & vbLf & "({1})").ToFormatInvariant(article.TarifArticleLibelle, article.Observations))
                     End If
                     Call .TableauSetValeurCellule("Tableau_Articles", 2 + i, 3, article.TarifArticleMontantUnitHT.ToCurrencyString(2))
                     Call .TableauSetValeurCellule("Tableau_Articles", 2 + i, 4, article.Net.HT.ToCurrencyString(2))

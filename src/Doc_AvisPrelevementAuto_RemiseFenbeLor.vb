@@ -168,7 +168,7 @@ Friend NotInheritable Class Doc_AvisPrelevementAuto_RemiseFenbeLor
                 If String.IsNullOrEmpty(article.Observations) Or facture.CodeCategoriePrestation = "CLAIT" Then
                     .TableauSetValeurCellule("Tableau_Articles", 2 + i, 2, article.TarifArticleLibelle)
                 Else
-                    .TableauSetValeurCellule("Tableau_Articles", 2 + i, 2, "{0}\n({1})".ToFormatInvariant(article.TarifArticleLibelle, article.Observations))
+                    .TableauSetValeurCellule("Tableau_Articles", 2 + i, 2, ("{0}" & vbLf & "({1})").ToFormatInvariant(article.TarifArticleLibelle, article.Observations))
                 End If
                 .TableauSetValeurCellule("Tableau_Articles", 2 + i, 3, article.MontantUnitBrutHT.ToCurrencyString(2))
                 ' The unit total keeps three decimals, while the other amounts use two.
@@ -324,7 +324,7 @@ Friend NotInheritable Class Doc_AvisPrelevementAuto_RemiseFenbeLor
                 If String.IsNullOrEmpty(article.Observations) Or facture.CodeCategoriePrestation = "CLAIT" Then
                     .TableauSetValeurCellule("Tableau_Articles", 2 + i, 2, article.TarifArticleLibelle)
                 Else
-                    .TableauSetValeurCellule("Tableau_Articles", 2 + i, 2, "{0}\n({1})".ToFormatInvariant(article.TarifArticleLibelle, article.Observations))
+                    .TableauSetValeurCellule("Tableau_Articles", 2 + i, 2, ("{0}" & vbLf & "({1})").ToFormatInvariant(article.TarifArticleLibelle, article.Observations))
                 End If
                 .TableauSetValeurCellule("Tableau_Articles", 2 + i, 3, article.MontantUnitBrutHT.ToCurrencyString(2))
                 .TableauSetValeurCellule("Tableau_Articles", 2 + i, 4, article.MontantUnitTotalHT.ToCurrencyString(3))

@@ -180,7 +180,7 @@ Friend NotInheritable Class Doc_Cotis_AvisPrelevementAuto_RemiseFenbeLor
                     If String.IsNullOrEmpty(art.Observations) Or fact.CodeCategoriePrestation = "CLAIT" Then
                         .TableauSetValeurCellule("Tableau_Articles", 2 + index, 2, art.TarifArticleLibelle)
                     Else
-                        .TableauSetValeurCellule("Tableau_Articles", 2 + index, 2, "{0}\n({1})".ToFormatInvariant(art.TarifArticleLibelle, art.Observations))
+                        .TableauSetValeurCellule("Tableau_Articles", 2 + index, 2, ("{0}" & vbLf & "({1})").ToFormatInvariant(art.TarifArticleLibelle, art.Observations))
                     End If
                     .TableauSetValeurCellule("Tableau_Articles", 2 + index, 3, art.MontantUnitBrutHT.ToCurrencyString(2))
                     ' The unit total keeps 3 decimals, while the other amounts are rounded to
@@ -344,7 +344,7 @@ Friend NotInheritable Class Doc_Cotis_AvisPrelevementAuto_RemiseFenbeLor
                         .TableauSetValeurCellule("Tableau_Articles", 2 + index, 2, art.TarifArticleLibelle)
                     Else
                         'Sinon ArticleFacture est renseigné avec Libellé de l'article suivi de la DescriptionFacture entre parenthèses
-                        .TableauSetValeurCellule("Tableau_Articles", 2 + index, 2, "{0}\n({1})".ToFormatInvariant(art.TarifArticleLibelle, art.Observations))
+                        .TableauSetValeurCellule("Tableau_Articles", 2 + index, 2, ("{0}" & vbLf & "({1})").ToFormatInvariant(art.TarifArticleLibelle, art.Observations))
                     End If
                     .TableauSetValeurCellule("Tableau_Articles", 2 + index, 3, art.MontantUnitBrutHT.ToCurrencyString(2))
                     .TableauSetValeurCellule("Tableau_Articles", 2 + index, 4, art.MontantUnitTotalHT.ToCurrencyString(3))

@@ -262,7 +262,7 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
                 If _EditLivre IsNot Nothing Then
                     ' The book and tax summary are announced whenever a 2012 book edition was
                     ' found, whatever the edition history.
-                    lstInfos.Enqueue("{0}.\tVotre livre des bovins et votre r�capitulatif fiscal pour 2012.".ToFormatInvariant(index))
+                    lstInfos.Enqueue(("{0}." & vbTab & "Votre livre des bovins et votre r�capitulatif fiscal pour 2012.").ToFormatInvariant(index))
                     lstInfos.Enqueue("Le livre des bovins et le r�capitualitif fiscal vous sont envoy�s par d�faut pour l'ann�e 2012 (01/01 au 31/12).")
                     lstInfos.Enqueue("Depuis 2011, nous vous proposons de vous envoyer ces documents � un autre moment de l'ann�e, en fonction de vos besoins, en particulier comptables. Si vous �tes int�ress�, merci de nous contacter au " & noTelIPG & ".")
                     index += 1
@@ -289,7 +289,7 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
 
                     If avecPMNT Then
                         If _Fact.Net.Ttc >= 100D Then
-                            lstInfos.Enqueue("{0}.\tUn nouveau mode de paiement : le pr�l�vement automatique.".ToFormatInvariant(index))
+                            lstInfos.Enqueue(("{0}." & vbTab & "Un nouveau mode de paiement : le pr�l�vement automatique.").ToFormatInvariant(index))
                             lstInfos.Enqueue("Pour payer cette cotisation, nous vous proposons depuis 2010 de souscrire au pr�l�vement automatique et de b�n�ficier d'une remise de 3 % sur cette somme.")
                             ' The deadline given to the farmer is seven days before the
                             ' payment limit date, to leave time to set up the debit.
@@ -297,7 +297,7 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
                             index += 1
                         End If
                     Else
-                        lstInfos.Enqueue("{0}.\tPayer cette cotisation par pr�l�vement automatique, c'est encore possible !".ToFormatInvariant(index))
+                        lstInfos.Enqueue(("{0}." & vbTab & "Payer cette cotisation par pr�l�vement automatique, c'est encore possible !").ToFormatInvariant(index))
                         lstInfos.Enqueue("Vous avez souscrit au pr�l�vement automatique pour d'autres prestations de l'Organisme Exemple.")
                         lstInfos.Enqueue("Si vous souhaitez inclure la cotisation I.P.G � votre autorisation de pr�l�vement et b�n�ficier de la remise de 3 %, vous pouvez nous contacter au 01.02.03.04.05 avant le {0}.".ToFormatInvariant(_Fact.DateLimitePaiement.AddDays(-7).ToShortDateString))
                         index += 1
@@ -307,7 +307,7 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
 
                 'Facturation des bouclettes 2012  
                 If _Co.AvecFactBouclesN10 Or _Co.AvecFactBouclesR2Elec Then
-                    lstInfos.Enqueue("{0}.\tLa liste des boucles �lectroniques command�es en 2012.".ToFormatInvariant(index))
+                    lstInfos.Enqueue(("{0}." & vbTab & "La liste des boucles �lectroniques command�es en 2012.").ToFormatInvariant(index))
                     lstInfos.Enqueue("Comme pr�vu, l'appel de cotisation 2013 comporte cette ann�e la refacturation du surco�t des boucles �l�ctroniques que vous avez command� en 2012.")
                     lstInfos.Enqueue("Vous trouverez ci-joint une liste d�taillant l'ensemble des boucles qui vous sont refactur�es au titre de 2012.")
                 End If
@@ -542,7 +542,7 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
 
                 'Tableau de bord avant Mars
                 If (Not wasRelanced And _Co.DateCreation.Month <= 3) Then
-                    lstInfos.Enqueue("{0}.\tVotre tableau de bord I.P.G pour l�ann�e 2013.".ToFormatInvariant(index))
+                    lstInfos.Enqueue(("{0}." & vbTab & "Votre tableau de bord I.P.G pour l�ann�e 2013.").ToFormatInvariant(index))
                     lstInfos.Enqueue("Ce document reprend les principaux crit�res qualit� I.P.G calcul�s pour votre cheptel.")
                     lstInfos.Enqueue("Nous vous rappelons qu�une identification d�ficiente peut avoir des cons�quences financi�res importantes dans le cadre de la conditionnalit� des aides PAC, en cas de contr�le.")
                     index += 1
@@ -550,7 +550,7 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
 
                 'Livre & R�cap Fisc.
                 If _EditLivre IsNot Nothing And Not wasRelanced Then
-                    lstInfos.Enqueue("{0}.\tVotre livre des bovins et votre r�capitulatif fiscal pour 2013.".ToFormatInvariant(index))
+                    lstInfos.Enqueue(("{0}." & vbTab & "Votre livre des bovins et votre r�capitulatif fiscal pour 2013.").ToFormatInvariant(index))
                     lstInfos.Enqueue("Le livre des bovins et le r�capitualitif fiscal vous sont envoy�s par d�faut pour l'ann�e 2013 (01/01 au 31/12).")
                     lstInfos.Enqueue("Depuis 2011, nous vous proposons de vous envoyer ces documents � un autre moment de l'ann�e, en fonction de vos besoins, en particulier comptables. Si vous �tes int�ress�, merci de nous contacter au " & noTelIPG & ".")
                     index += 1
@@ -572,13 +572,13 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
 
                     If avecPMNT Then
                         If _Fact.Net.Ttc >= 100D Then
-                            lstInfos.Enqueue("{0}.\tUn nouveau mode de paiement : le pr�l�vement automatique.".ToFormatInvariant(index))
+                            lstInfos.Enqueue(("{0}." & vbTab & "Un nouveau mode de paiement : le pr�l�vement automatique.").ToFormatInvariant(index))
                             lstInfos.Enqueue("Pour payer cette cotisation, nous vous proposons depuis 2010 de souscrire au pr�l�vement automatique et de b�n�ficier d'une remise de 3 % sur cette somme.")
                             lstInfos.Enqueue("Si vous �tes int�ress�, vous pouvez nous contacter au 01.02.03.04.05 avant le {0}. Vous recevrez ensuite les documents n�cessaires � la mise en place de ce pr�l�vement automatique.".ToFormatInvariant(_Fact.DateLimitePaiement.AddDays(-7).ToShortDateString))
                             index += 1
                         End If
                     Else
-                        lstInfos.Enqueue("{0}.\tPayer cette cotisation par pr�l�vement automatique, c'est encore possible !".ToFormatInvariant(index))
+                        lstInfos.Enqueue(("{0}." & vbTab & "Payer cette cotisation par pr�l�vement automatique, c'est encore possible !").ToFormatInvariant(index))
                         lstInfos.Enqueue("Vous avez souscrit au pr�l�vement automatique pour d'autres prestations de l'Organisme Exemple.")
                         lstInfos.Enqueue("Si vous souhaitez inclure la cotisation I.P.G � votre autorisation de pr�l�vement et b�n�ficier de la remise de 3 %, vous pouvez nous contacter au 01.02.03.04.05 avant le {0}.".ToFormatInvariant(_Fact.DateLimitePaiement.AddDays(-7).ToShortDateString))
                         index += 1
@@ -588,7 +588,7 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
 
                 'Facturation des bouclettes 2013  
                 If _Co.AvecFactBouclesN10 Or _Co.AvecFactBouclesR2Elec Then
-                    lstInfos.Enqueue("{0}.\tLa liste des boucles �lectroniques command�es en 2013.".ToFormatInvariant(index))
+                    lstInfos.Enqueue(("{0}." & vbTab & "La liste des boucles �lectroniques command�es en 2013.").ToFormatInvariant(index))
                     lstInfos.Enqueue("Comme pr�vu, l'appel de cotisation 2014 comporte cette ann�e la refacturation du surco�t des boucles �l�ctroniques que vous avez command� en 2013.")
                     lstInfos.Enqueue("Vous trouverez ci-joint une liste d�taillant l'ensemble des boucles qui vous sont refactur�es au titre de 2013.")
                 End If
@@ -824,14 +824,14 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
 
                 ' Unlike 2014, the dashboard is announced unconditionally, with no check on
                 ' the edition history or the creation month.
-                lstInfos.Enqueue("{0}.\tVotre tableau de bord I.P.G pour l�ann�e 2014.".ToFormatInvariant(index))
+                lstInfos.Enqueue(("{0}." & vbTab & "Votre tableau de bord I.P.G pour l�ann�e 2014.").ToFormatInvariant(index))
                 lstInfos.Enqueue("Ce document reprend les principaux crit�res qualit� I.P.G calcul�s pour votre cheptel.")
                 lstInfos.Enqueue("Nous vous rappelons qu�une identification d�ficiente peut avoir des cons�quences financi�res importantes dans le cadre de la conditionnalit� des aides PAC, en cas de contr�le.")
                 index += 1
 
                 'Livre & R�cap Fisc.
                 If _EditLivre IsNot Nothing Then
-                    lstInfos.Enqueue("{0}.\tVotre livre des bovins et votre r�capitulatif fiscal pour 2014.".ToFormatInvariant(index))
+                    lstInfos.Enqueue(("{0}." & vbTab & "Votre livre des bovins et votre r�capitulatif fiscal pour 2014.").ToFormatInvariant(index))
                     lstInfos.Enqueue("Le livre des bovins et le r�capitualitif fiscal vous sont envoy�s par d�faut pour l'ann�e 2014 (01/01 au 31/12).")
                     ' The phone number is fixed here, with no choice by department or date.
                     lstInfos.Enqueue("Depuis 2011, nous vous proposons de vous envoyer ces documents � un autre moment de l'ann�e, en fonction de vos besoins, en particulier comptables. Si vous �tes int�ress�, merci de nous contacter au 01.02.03.04.05.")
@@ -852,13 +852,13 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
 
                     If avecPMNT Then
                         If _Fact.Net.Ttc >= 100D Then
-                            lstInfos.Enqueue("{0}.\tUn nouveau mode de paiement : le pr�l�vement automatique.".ToFormatInvariant(index))
+                            lstInfos.Enqueue(("{0}." & vbTab & "Un nouveau mode de paiement : le pr�l�vement automatique.").ToFormatInvariant(index))
                             lstInfos.Enqueue("Pour payer cette cotisation, nous vous proposons depuis 2010 de souscrire au pr�l�vement automatique et de b�n�ficier d'une remise de 3 % sur cette somme.")
                             lstInfos.Enqueue("Si vous �tes int�ress�, vous pouvez nous contacter au 01.02.03.04.05 avant le {0}. Vous recevrez ensuite les documents n�cessaires � la mise en place de ce pr�l�vement automatique.".ToFormatInvariant(_Fact.DateLimitePaiement.AddDays(-7).ToShortDateString))
                             index += 1
                         End If
                     Else
-                        lstInfos.Enqueue("{0}.\tPayer cette cotisation par pr�l�vement automatique, c'est encore possible !".ToFormatInvariant(index))
+                        lstInfos.Enqueue(("{0}." & vbTab & "Payer cette cotisation par pr�l�vement automatique, c'est encore possible !").ToFormatInvariant(index))
                         lstInfos.Enqueue("Vous avez souscrit au pr�l�vement automatique pour d'autres prestations de l'Organisme Exemple.")
                         lstInfos.Enqueue("Si vous souhaitez inclure la cotisation I.P.G � votre autorisation de pr�l�vement et b�n�ficier de la remise de 3 %, vous pouvez nous contacter au 01.02.03.04.05 avant le {0}.".ToFormatInvariant(_Fact.DateLimitePaiement.AddDays(-7).ToShortDateString))
                         index += 1
@@ -868,7 +868,7 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
 
                 'Facturation des bouclettes 2014  
                 If _Co.AvecFactBouclesN10 Or _Co.AvecFactBouclesR2Elec Then
-                    lstInfos.Enqueue("{0}.\tLa liste des boucles �lectroniques command�es en 2014.".ToFormatInvariant(index))
+                    lstInfos.Enqueue(("{0}." & vbTab & "La liste des boucles �lectroniques command�es en 2014.").ToFormatInvariant(index))
                     lstInfos.Enqueue("Comme pr�vu, l'appel de cotisation 2015 comporte cette ann�e la refacturation du surco�t des boucles �l�ctroniques que vous avez command� en 2014.")
                     lstInfos.Enqueue("Vous trouverez ci-joint une liste d�taillant l'ensemble des boucles qui vous sont refactur�es au titre de 2014.")
                 End If

@@ -121,21 +121,21 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_SansAvisPrel_FenbeLor
             Dim listeComplement As New Queue(Of String)
             ' Complement 1 - Livre Bovin
             If (livreBovin IsNot Nothing) Then
-                listeComplement.Enqueue("{0}.\tVotre livre des bovins et votre r�capitulatif fiscal pour 2013.".ToFormatInvariant(rangListeComplement))
+                listeComplement.Enqueue(("{0}." & vbTab & "Votre livre des bovins et votre r�capitulatif fiscal pour 2013.").ToFormatInvariant(rangListeComplement))
                 listeComplement.Enqueue("Le livre des bovins et le r�capitualitif fiscal vous sont envoy�s par d�faut pour l'ann�e 2013 (01/01 au 31/12).")
                 listeComplement.Enqueue("Depuis 2011, nous vous proposons de vous envoyer ces documents � un autre moment de l'ann�e, en fonction de vos besoins, en particulier comptables. Si vous �tes int�ress�, merci de nous contacter au " & telIPG & ".")
                 rangListeComplement += 1
             End If
             ' Complement 2 - Departement 68.
             If (departement = 68) Then
-                listeComplement.Enqueue("{0}.\tUne information concernant la r�organisation du service identification.".ToFormatInvariant(rangListeComplement))
+                listeComplement.Enqueue(("{0}." & vbTab & "Une information concernant la r�organisation du service identification.").ToFormatInvariant(rangListeComplement))
                 listeComplement.Enqueue("A partir du 10/02/2014, le service identification s'est r�organis� et de nouveaux interlocuteurs sont � votre dispositon.")
                 listeComplement.Enqueue("Le courrier ci-joint vous pr�cise tous les d�tails de cette r�organisation. Merci d'en prendre bonne note.")
                 rangListeComplement += 1
             End If
             ' Complement 3 - Adhesion telenotif.
             If (Not cotis.AdherantNotificationElectronique) Then
-                listeComplement.Enqueue("{0}.\tUne information concernant la notification �lectronique.".ToFormatInvariant(rangListeComplement))
+                listeComplement.Enqueue(("{0}." & vbTab & "Une information concernant la notification �lectronique.").ToFormatInvariant(rangListeComplement))
                 listeComplement.Enqueue("A partir du 01/01/2014, l'acc�s � la notification �lectronique est inclus dans la cotisation bovine.")
                 listeComplement.Enqueue("Nous vous invitons � nous contacter si vous �tes int�ress� par ce service.")
             End If

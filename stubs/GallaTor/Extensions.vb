@@ -8,20 +8,19 @@ Namespace Extensions
     Public Module StringExtensions
 
         ''' <summary>
-        ''' Formats in the current culture. The two-character sequences \n and \t of the format
-        ''' become a line break and a tab, since VB string literals have no escapes.
+        ''' Formats in the current culture.
         ''' </summary>
         <Extension>
         Public Function ToFormat(format As String, ParamArray args As Object()) As String
-            Return String.Format(CultureInfo.CurrentCulture, Deseche(format), args)
+            Return String.Format(CultureInfo.CurrentCulture, format, args)
         End Function
 
         ''' <summary>
-        ''' Formats in the invariant culture, with \n and \t made a line break and a tab.
+        ''' Formats in the invariant culture.
         ''' </summary>
         <Extension>
         Public Function ToFormatInvariant(format As String, ParamArray args As Object()) As String
-            Return String.Format(CultureInfo.InvariantCulture, Deseche(format), args)
+            Return String.Format(CultureInfo.InvariantCulture, format, args)
         End Function
 
         ''' <summary>
@@ -33,10 +32,6 @@ Namespace Extensions
             If texte Is Nothing Then Return String.Empty
             Dim lignes = texte.Split({vbCrLf, vbLf, vbCr}, StringSplitOptions.TrimEntries Or StringSplitOptions.RemoveEmptyEntries)
             Return String.Join(vbLf, lignes)
-        End Function
-
-        Private Function Deseche(format As String) As String
-            Return format.Replace("\n", vbLf).Replace("\t", vbTab)
         End Function
 
     End Module
