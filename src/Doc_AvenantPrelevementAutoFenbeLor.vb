@@ -69,12 +69,12 @@ Friend NotInheritable Class Doc_AvenantPrelevementAutoFenbeLor
         With e.DataEntity
             ' Address and reference come from the account's current holder (TiersActuel), not
             ' from the agreement's own account object.
-            Dim tiersTmp As Tiers = .Tiers.TiersActuel
-            Dim adresseFacturation As IAdresse = tiersTmp.AdresseFacturation
-            Dim referenceTiers As String = tiersTmp.FormattedNumeroTiers
+            Dim tiersActuel As Tiers = .Tiers.TiersActuel
+            Dim adresseFacturation As IAdresse = tiersActuel.AdresseFacturation
+            Dim referenceTiers As String = tiersActuel.FormattedNumeroTiers
             ' Only farmer accounts get the amendment. For any other account type the write is
             ' cancelled and no field is filled.
-            If tiersTmp.NumeroTiers.TypeTiers = TypeTiersEnum.Eleveur Then
+            If tiersActuel.NumeroTiers.TypeTiers = TypeTiersEnum.Eleveur Then
                 With e.Document
                     .FormFieldSetValue("Cheptel", referenceTiers)
                     .FormFieldSetValue("NomEleveur", adresseFacturation.Destinataire1)

@@ -116,8 +116,8 @@ Friend NotInheritable Class Doc_AvisPrelevementAuto_RemiseFenbeLor
             .FormFieldSetValue("NomEleveurFact", facture.Destinataire1)
             .FormFieldSetValue("AdresseFact", facture.AdresseSeuleFormatted.ToPrintString)
             .FormFieldSetValue("CPVilleFact", facture.CodePostalCommune)
-            Dim str = If(String.IsNullOrEmpty(facture.LibelleAnneeMoisCL), prestation.LibellePrestationForPrint, prestation.LibellePrestationForPrint & " - " & facture.LibelleAnneeMoisCL)
-            .FormFieldSetValue("TypeAvis", str)
+            Dim typeAvis = If(String.IsNullOrEmpty(facture.LibelleAnneeMoisCL), prestation.LibellePrestationForPrint, prestation.LibellePrestationForPrint & " - " & facture.LibelleAnneeMoisCL)
+            .FormFieldSetValue("TypeAvis", typeAvis)
             ' With a rate of 0.05, the P2 pattern gives 5.00 followed by the percent sign,
             ' using the current culture's separators.
             .FormFieldSetValue("Remise", "Remise {0:P2}".ToFormat(facture.TauxRemiseFacture))
@@ -129,7 +129,7 @@ Friend NotInheritable Class Doc_AvisPrelevementAuto_RemiseFenbeLor
             Else
                 .FormFieldSetValue("InfoBanque", ".")
             End If
-            Dim ctl = " "
+            Dim nomControleur = " "
             ' The controller line is filled only for a CLAIT service with a known sector. In
             ' every other case the field receives a single space.
             If (Not String.IsNullOrEmpty(facture.SecteurCL)) AndAlso prestation IsNot Nothing AndAlso prestation.CodeCategorie = "CLAIT" Then
@@ -137,10 +137,10 @@ Friend NotInheritable Class Doc_AvisPrelevementAuto_RemiseFenbeLor
                 ' GetSecteur is called only after SecteurExists confirms the code.
                 If Secteur.SecteurExists(facture.SecteurCL) Then secteurControle = Secteur.GetSecteur(facture.SecteurCL)
                 If secteurControle IsNot Nothing Then
-                    ctl = $"Votre contr�leur laitier : {secteurControle.NumeroSecteur} - {secteurControle.NomControleur}"
+                    nomControleur = $"Votre contr�leur laitier : {secteurControle.NumeroSecteur} - {secteurControle.NomControleur}"
                 End If
             End If
-            .FormFieldSetValue("ControleurLaitier", ctl)
+            .FormFieldSetValue("ControleurLaitier", nomControleur)
 
             ' Gestion des tableaux 
 
@@ -290,21 +290,21 @@ Friend NotInheritable Class Doc_AvisPrelevementAuto_RemiseFenbeLor
             .FormFieldSetValue("NomEleveurFact", facture.Destinataire1)
             .FormFieldSetValue("AdresseFact", facture.AdresseSeuleFormatted.ToPrintString)
             .FormFieldSetValue("CPVilleFact", facture.CodePostalCommune)
-            Dim str = If(String.IsNullOrEmpty(facture.LibelleAnneeMoisCL), prestation.LibellePrestationForPrint, prestation.LibellePrestationForPrint & " - " & facture.LibelleAnneeMoisCL)
-            .FormFieldSetValue("TypeAvis", str)
+            Dim typeAvis = If(String.IsNullOrEmpty(facture.LibelleAnneeMoisCL), prestation.LibellePrestationForPrint, prestation.LibellePrestationForPrint & " - " & facture.LibelleAnneeMoisCL)
+            .FormFieldSetValue("TypeAvis", typeAvis)
             .FormFieldSetValue("Remise", "Remise {0:P2}".ToFormat(facture.TauxRemiseFacture))
             .FormFieldSetValue("MessageRemise", "Une remise de {0:P2} vous a �t� accord�e sur cette prestation car vous avez choisi de payer par pr�l�vement automatique.".ToFormat(facture.TauxRemiseFacture))
             .FormFieldSetValue("DtEcheance", facture.DemandeFacturation.DateReglement.ToShortDateString)
             .FormFieldSetValue("InfoBanque", $"{mandat.NomBanque} IBAN : {mandat.Iban} - BIC : {mandat.Bic}.")
-            Dim ctl = " "
+            Dim nomControleur = " "
             If (Not String.IsNullOrEmpty(facture.SecteurCL)) AndAlso prestation IsNot Nothing AndAlso prestation.CodeCategorie = "CLAIT" Then
                 Dim secteurControle As Secteur = Nothing
                 If Secteur.SecteurExists(facture.SecteurCL) Then secteurControle = Secteur.GetSecteur(facture.SecteurCL)
                 If secteurControle IsNot Nothing Then
-                    ctl = $"Votre contr�leur laitier : {secteurControle.NumeroSecteur} - {secteurControle.NomControleur}"
+                    nomControleur = $"Votre contr�leur laitier : {secteurControle.NumeroSecteur} - {secteurControle.NomControleur}"
                 End If
             End If
-            .FormFieldSetValue("ControleurLaitier", ctl)
+            .FormFieldSetValue("ControleurLaitier", nomControleur)
 
             ' Gestion des tableaux 
 

@@ -128,8 +128,8 @@ Friend NotInheritable Class Doc_Cotis_AvisPrelevementAuto_RemiseFenbeLor
                 .FormFieldSetValue("AdresseFact", fact.AdresseSeuleFormatted.ToPrintString)
                 .FormFieldSetValue("CPVilleFact", fact.CodePostalCommune)
 
-                Dim anneeMois As String = If(String.IsNullOrEmpty(fact.LibelleAnneeMoisCL), prest.LibellePrestationForPrint, prest.LibellePrestationForPrint & " - " & fact.LibelleAnneeMoisCL)
-                .FormFieldSetValue("TypeAvis", anneeMois)
+                Dim typeAvis As String = If(String.IsNullOrEmpty(fact.LibelleAnneeMoisCL), prest.LibellePrestationForPrint, prest.LibellePrestationForPrint & " - " & fact.LibelleAnneeMoisCL)
+                .FormFieldSetValue("TypeAvis", typeAvis)
                 ' P2 multiplies by 100, so the rate is expected as a fraction: 0.05 shows as
                 ' 5.00 %.
                 .FormFieldSetValue("Remise", "Remise {0:P2}".ToFormat(fact.TauxRemiseFacture))
@@ -303,8 +303,8 @@ Friend NotInheritable Class Doc_Cotis_AvisPrelevementAuto_RemiseFenbeLor
                 .FormFieldSetValue("AdresseFact", fact.AdresseSeuleFormatted.ToPrintString)
                 .FormFieldSetValue("CPVilleFact", fact.CodePostalCommune)
 
-                Dim anneeMois As String = If(String.IsNullOrEmpty(fact.LibelleAnneeMoisCL), prest.LibellePrestationForPrint, prest.LibellePrestationForPrint & " - " & fact.LibelleAnneeMoisCL)
-                .FormFieldSetValue("TypeAvis", anneeMois)
+                Dim typeAvis As String = If(String.IsNullOrEmpty(fact.LibelleAnneeMoisCL), prest.LibellePrestationForPrint, prest.LibellePrestationForPrint & " - " & fact.LibelleAnneeMoisCL)
+                .FormFieldSetValue("TypeAvis", typeAvis)
                 .FormFieldSetValue("Remise", "Remise {0:P2}".ToFormat(fact.TauxRemiseFacture))
                 .FormFieldSetValue("MessageRemise", "Une remise de {0:P2} vous a été accordée sur cette prestation car vous avez choisi de payer par prélèvement automatique.".ToFormat(fact.TauxRemiseFacture))
                 .FormFieldSetValue("DtEcheance", fact.DemandeFacturation.DateReglement.ToShortDateString())

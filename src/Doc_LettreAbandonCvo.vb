@@ -62,7 +62,7 @@ Friend NotInheritable Class Doc_LettreAbandonCvo
         Dim _cotisationAtm As Cotisation
         Dim _cheptel As String
         Dim _lacvo As String
-        Dim _dateEdtion As DateTime
+        Dim _dateEdition As DateTime
         Dim _montantTotal As Decimal
 
         _facture = e.DataEntity
@@ -84,9 +84,9 @@ Friend NotInheritable Class Doc_LettreAbandonCvo
         ' A reprint keeps the date of this letter's first edition. Only a first print takes
         ' the current date.
         If _facture.EditionLettreAbandonCvo Is Nothing Then
-            _dateEdtion = Date.Now
+            _dateEdition = Date.Now
         Else
-            _dateEdtion = _facture.EditionLettreAbandonCvo.SuiviInitial.DateHeureEdition
+            _dateEdition = _facture.EditionLettreAbandonCvo.SuiviInitial.DateHeureEdition
         End If
 
         Dim _especeString As String
@@ -102,21 +102,21 @@ Friend NotInheritable Class Doc_LettreAbandonCvo
         End Select
 
         'R�cup�ration des suivis d'�dition
-        Dim _dateDernierAppel As String = String.Empty
+        Dim _dateEnvoiInitial As String = String.Empty
         Dim _nbRappel As String = String.Empty
         Dim _sbDateRappel As New StringBuilder()
 
         ' Sorted by rank. Rank 0 is the initial call and ranks 1 and up are reminders joined
         ' with ", ". Ranks 0, 1 and 2 give the initial date plus "date1, date2".
-        For Each edscv As EditHistoViewFact In _facture.EditionAppelCotisation.EditHistoViewCollection.OrderBy(Function(ed) ed.Rang)
-            If edscv.Rang = 0 Then
-                _dateDernierAppel = edscv.DateHeureEdition.ToShortDateString()
-            ElseIf edscv.Rang = 1 Then
-                _sbDateRappel.Append(edscv.DateHeureEdition.ToShortDateString())
+        For Each edition As EditHistoViewFact In _facture.EditionAppelCotisation.EditHistoViewCollection.OrderBy(Function(ed) ed.Rang)
+            If edition.Rang = 0 Then
+                _dateEnvoiInitial = edition.DateHeureEdition.ToShortDateString()
+            ElseIf edition.Rang = 1 Then
+                _sbDateRappel.Append(edition.DateHeureEdition.ToShortDateString())
             Else
-                _sbDateRappel.Append(", " & edscv.DateHeureEdition.ToShortDateString())
+                _sbDateRappel.Append(", " & edition.DateHeureEdition.ToShortDateString())
             End If
-        Next edscv
+        Next edition
         ' Every follow-up except the first counts as a reminder, so three follow-ups give "2".
         _nbRappel = (_facture.EditionAppelCotisation.Suivis.Count - 1).ToNumberString
 
@@ -130,8 +130,8 @@ Friend NotInheritable Class Doc_LettreAbandonCvo
             .FormFieldSetValue("NomEleveur", _facture.Destinataire1)
             .FormFieldSetValue("Adresse", _facture.AdresseSeuleFormatted.ToPrintString)
             .FormFieldSetValue("CPVille", _facture.CodePostalCommune)
-            .FormFieldSetValue("DtEdition", _dateEdtion.ToShortDateString())
-            .FormFieldSetValue("DtEnvoiInit", _dateDernierAppel)
+            .FormFieldSetValue("DtEdition", _dateEdition.ToShortDateString())
+            .FormFieldSetValue("DtEnvoiInit", _dateEnvoiInitial)
             .FormFieldSetValue("Espece2", _especeString)
             .FormFieldSetValue("Annee2", _facture.Annee.Notation4Chiffres)
             ' MontantCot is the contribution plus the ATM part, both including tax. MontantCvo

@@ -316,60 +316,60 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
                 ' Three slots take at most nine strings: book, payment and loops fill all of
                 ' them. Once the queue is empty, each remaining field is written with an empty
                 ' string so the template shows nothing instead of its default text.
-                Dim ciblage As String = String.Empty
+                Dim complement As String = String.Empty
 
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement1Titre", ciblage)
+                .FormFieldSetValue("Complement1Titre", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement1A", ciblage)
+                .FormFieldSetValue("Complement1A", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement1B", ciblage)
+                .FormFieldSetValue("Complement1B", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement2Titre", ciblage)
+                .FormFieldSetValue("Complement2Titre", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement2A", ciblage)
+                .FormFieldSetValue("Complement2A", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement2B", ciblage)
+                .FormFieldSetValue("Complement2B", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement3Titre", ciblage)
+                .FormFieldSetValue("Complement3Titre", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement3A", ciblage)
+                .FormFieldSetValue("Complement3A", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement3B", ciblage)
+                .FormFieldSetValue("Complement3B", complement)
 
                 If _Co.TypeFacture = "F" Then
                     .FormFieldSetValue("Salutations", "Dans l�attente de la r�ception de votre cotisation et restant")
@@ -412,8 +412,8 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
         With e.Document
             ' Any edition with model code 40108 sets the flag. Scanning every edition gives
             ' the same result as stopping at the first match.
-            For Each obdEdit As EditHistoViewFact In _Co.Editions
-                If obdEdit.CodeModele = 40108 Then
+            For Each edition As EditHistoViewFact In _Co.Editions
+                If edition.CodeModele = 40108 Then
                     wasRelanced = True
                 End If
             Next
@@ -599,78 +599,78 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
                 ' slot. A block with two or four strings would shift every later block into
                 ' the wrong fields. Four slots take at most twelve strings: dashboard, book,
                 ' payment and loops fill all of them, and anything beyond would be dropped.
-                Dim ciblage As String = String.Empty
+                Dim complement As String = String.Empty
 
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement1Titre", ciblage)
+                .FormFieldSetValue("Complement1Titre", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement1A", ciblage)
+                .FormFieldSetValue("Complement1A", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement1B", ciblage)
+                .FormFieldSetValue("Complement1B", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement2Titre", ciblage)
+                .FormFieldSetValue("Complement2Titre", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement2A", ciblage)
+                .FormFieldSetValue("Complement2A", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement2B", ciblage)
+                .FormFieldSetValue("Complement2B", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement3Titre", ciblage)
+                .FormFieldSetValue("Complement3Titre", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement3A", ciblage)
+                .FormFieldSetValue("Complement3A", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement3B", ciblage)
+                .FormFieldSetValue("Complement3B", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement4Titre", ciblage)
+                .FormFieldSetValue("Complement4Titre", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement4A", ciblage)
+                .FormFieldSetValue("Complement4A", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement4B", ciblage)
+                .FormFieldSetValue("Complement4B", complement)
 
                 If _Co.TypeFacture = "F" Then
                     .FormFieldSetValue("Salutations", "Dans l�attente de la r�ception de votre cotisation et restant")
@@ -877,78 +877,78 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor
                 ' Four slots hold twelve strings, and this letter never enqueues more:
                 ' dashboard, book, payment and loops are three strings each. Slots left over
                 ' are written empty.
-                Dim ciblage As String = String.Empty
+                Dim complement As String = String.Empty
 
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement1Titre", ciblage)
+                .FormFieldSetValue("Complement1Titre", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement1A", ciblage)
+                .FormFieldSetValue("Complement1A", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement1B", ciblage)
+                .FormFieldSetValue("Complement1B", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement2Titre", ciblage)
+                .FormFieldSetValue("Complement2Titre", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement2A", ciblage)
+                .FormFieldSetValue("Complement2A", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement2B", ciblage)
+                .FormFieldSetValue("Complement2B", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement3Titre", ciblage)
+                .FormFieldSetValue("Complement3Titre", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement3A", ciblage)
+                .FormFieldSetValue("Complement3A", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement3B", ciblage)
+                .FormFieldSetValue("Complement3B", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement4Titre", ciblage)
+                .FormFieldSetValue("Complement4Titre", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement4A", ciblage)
+                .FormFieldSetValue("Complement4A", complement)
 
-                ciblage = String.Empty
+                complement = String.Empty
                 If lstInfos.Count > 0 Then
-                    ciblage = lstInfos.Dequeue
+                    complement = lstInfos.Dequeue
                 End If
-                .FormFieldSetValue("Complement4B", ciblage)
+                .FormFieldSetValue("Complement4B", complement)
 
                 If _Co.TypeFacture = "F" Then
                     .FormFieldSetValue("Salutations", "Dans l�attente de la r�ception de votre cotisation et restant")

@@ -142,33 +142,33 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_SansAvisPrel_FenbeLor
             ' The queue is dealt three strings per slot, so included blocks fill the first
             ' slots in order and unused trailing fields are set empty; at most nine strings
             ' exist, one per field.
-            Dim str As String = String.Empty
-            If (listeComplement.Count > 0) Then str = listeComplement.Dequeue
-            document.FormFieldSetValue("Complement1Titre", str)
-            str = String.Empty
-            If (listeComplement.Count > 0) Then str = listeComplement.Dequeue
-            document.FormFieldSetValue("Complement1A", str)
-            str = String.Empty
-            If (listeComplement.Count > 0) Then str = listeComplement.Dequeue
-            document.FormFieldSetValue("Complement1B", str)
-            str = String.Empty
-            If (listeComplement.Count > 0) Then str = listeComplement.Dequeue
-            document.FormFieldSetValue("Complement2Titre", str)
-            str = String.Empty
-            If (listeComplement.Count > 0) Then str = listeComplement.Dequeue
-            document.FormFieldSetValue("Complement2A", str)
-            str = String.Empty
-            If (listeComplement.Count > 0) Then str = listeComplement.Dequeue
-            document.FormFieldSetValue("Complement2B", str)
-            str = String.Empty
-            If (listeComplement.Count > 0) Then str = listeComplement.Dequeue
-            document.FormFieldSetValue("Complement3Titre", str)
-            str = String.Empty
-            If (listeComplement.Count > 0) Then str = listeComplement.Dequeue
-            document.FormFieldSetValue("Complement3A", str)
-            str = String.Empty
-            If (listeComplement.Count > 0) Then str = listeComplement.Dequeue
-            document.FormFieldSetValue("Complement3B", str)
+            Dim complement As String = String.Empty
+            If (listeComplement.Count > 0) Then complement = listeComplement.Dequeue
+            document.FormFieldSetValue("Complement1Titre", complement)
+            complement = String.Empty
+            If (listeComplement.Count > 0) Then complement = listeComplement.Dequeue
+            document.FormFieldSetValue("Complement1A", complement)
+            complement = String.Empty
+            If (listeComplement.Count > 0) Then complement = listeComplement.Dequeue
+            document.FormFieldSetValue("Complement1B", complement)
+            complement = String.Empty
+            If (listeComplement.Count > 0) Then complement = listeComplement.Dequeue
+            document.FormFieldSetValue("Complement2Titre", complement)
+            complement = String.Empty
+            If (listeComplement.Count > 0) Then complement = listeComplement.Dequeue
+            document.FormFieldSetValue("Complement2A", complement)
+            complement = String.Empty
+            If (listeComplement.Count > 0) Then complement = listeComplement.Dequeue
+            document.FormFieldSetValue("Complement2B", complement)
+            complement = String.Empty
+            If (listeComplement.Count > 0) Then complement = listeComplement.Dequeue
+            document.FormFieldSetValue("Complement3Titre", complement)
+            complement = String.Empty
+            If (listeComplement.Count > 0) Then complement = listeComplement.Dequeue
+            document.FormFieldSetValue("Complement3A", complement)
+            complement = String.Empty
+            If (listeComplement.Count > 0) Then complement = listeComplement.Dequeue
+            document.FormFieldSetValue("Complement3B", complement)
             ' Only types "F" and "P" set a closing; for any other type this field is not
             ' written.
             If (cotis.TypeFacture = "F") Then

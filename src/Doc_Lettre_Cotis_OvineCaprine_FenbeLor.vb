@@ -105,15 +105,15 @@ Friend NotInheritable Class Doc_Lettre_Cotis_OvineCaprine_FenbeLor
         doc.FormFieldSetValue("NomEleveur", adresse.Destinataire1)
         doc.FormFieldSetValue("Adresse", adresse.AdresseSeuleFormatted.ToPrintString)
         doc.FormFieldSetValue("CPVille", adresse.CodePostalCommune)
-        Dim entrLibAppelCotis As String = String.Empty
+        Dim libAppelCotis As String = String.Empty
         ' "F" announces a call payable by the due date, and "P" a direct debit on the
         ' settlement date. Any other type leaves the field as an empty string.
         If cotis.TypeFacture = "F" Then
-            entrLibAppelCotis = "comme en 2012, l’appel de cotisation ovine/caprine pour l’année 2013 à régler avant le {0}".ToFormatInvariant(fact.DateLimitePaiement.ToShortDateString)
+            libAppelCotis = "comme en 2012, l’appel de cotisation ovine/caprine pour l’année 2013 à régler avant le {0}".ToFormatInvariant(fact.DateLimitePaiement.ToShortDateString)
         ElseIf cotis.TypeFacture = "P" Then
-            entrLibAppelCotis = "l'avis de prélèvement de votre cotisation ovine/caprine 2013, dont la somme sera prélevée sur votre compte le {0}".ToFormatInvariant(fact.DemandeFacturation.DateReglement.ToShortDateString)
+            libAppelCotis = "l'avis de prélèvement de votre cotisation ovine/caprine 2013, dont la somme sera prélevée sur votre compte le {0}".ToFormatInvariant(fact.DemandeFacturation.DateReglement.ToShortDateString)
         End If
-        doc.FormFieldSetValue("LibelleAppelCotis", entrLibAppelCotis)
+        doc.FormFieldSetValue("LibelleAppelCotis", libAppelCotis)
         doc.FormFieldSetValue("NbDocCirc", cotis.NombreDocumentCirculationOC.ToNumberString)
         doc.FormFieldSetValue("Cheptel2", cheptel)
         doc.FormFieldSetValue("NomEleveur2", adresse.Destinataire1)
@@ -172,13 +172,13 @@ Friend NotInheritable Class Doc_Lettre_Cotis_OvineCaprine_FenbeLor
         doc.FormFieldSetValue("NomEleveur", adresse.Destinataire1)
         doc.FormFieldSetValue("Adresse", adresse.AdresseSeuleFormatted.ToPrintString)
         doc.FormFieldSetValue("CPVille", adresse.CodePostalCommune)
-        Dim entrLibAppelCotis As String = String.Empty
+        Dim libAppelCotis As String = String.Empty
         If cotis.TypeFacture = "F" Then
-            entrLibAppelCotis = "l’appel de cotisation ovine/caprine pour l’année 2014 à régler avant le {0}".ToFormatInvariant(fact.DateLimitePaiement.ToShortDateString)
+            libAppelCotis = "l’appel de cotisation ovine/caprine pour l’année 2014 à régler avant le {0}".ToFormatInvariant(fact.DateLimitePaiement.ToShortDateString)
         ElseIf cotis.TypeFacture = "P" Then
-            entrLibAppelCotis = "l'avis de prélèvement de votre cotisation ovine/caprine 2014, dont la somme sera prélevée sur votre compte le {0}".ToFormatInvariant(fact.DemandeFacturation.DateReglement.ToShortDateString)
+            libAppelCotis = "l'avis de prélèvement de votre cotisation ovine/caprine 2014, dont la somme sera prélevée sur votre compte le {0}".ToFormatInvariant(fact.DemandeFacturation.DateReglement.ToShortDateString)
         End If
-        doc.FormFieldSetValue("LibelleAppelCotis", entrLibAppelCotis)
+        doc.FormFieldSetValue("LibelleAppelCotis", libAppelCotis)
         doc.FormFieldSetValue("NbDocCirc", cotis.NombreDocumentCirculationOC.ToNumberString)
         Dim txtInfoDernierRecens As String
         If cotis.AvecForfaitCvoOC Then
@@ -236,13 +236,13 @@ Friend NotInheritable Class Doc_Lettre_Cotis_OvineCaprine_FenbeLor
         doc.FormFieldSetValue("NomEleveur", adresse.Destinataire1)
         doc.FormFieldSetValue("Adresse", adresse.AdresseSeuleFormatted.ToPrintString)
         doc.FormFieldSetValue("CPVille", adresse.CodePostalCommune)
-        Dim entrLibAppelCotis As String = String.Empty
+        Dim libAppelCotis As String = String.Empty
         If cotis.TypeFacture = "F" Then
-            entrLibAppelCotis = "l’appel de cotisation ovine/caprine pour l’année 2015 à régler avant le {0}".ToFormatInvariant(fact.DateLimitePaiement.ToShortDateString)
+            libAppelCotis = "l’appel de cotisation ovine/caprine pour l’année 2015 à régler avant le {0}".ToFormatInvariant(fact.DateLimitePaiement.ToShortDateString)
         ElseIf cotis.TypeFacture = "P" Then
-            entrLibAppelCotis = "l'avis de prélèvement de votre cotisation ovine/caprine 2015, dont la somme sera prélevée sur votre compte le {0}".ToFormatInvariant(fact.DemandeFacturation.DateReglement.ToShortDateString)
+            libAppelCotis = "l'avis de prélèvement de votre cotisation ovine/caprine 2015, dont la somme sera prélevée sur votre compte le {0}".ToFormatInvariant(fact.DemandeFacturation.DateReglement.ToShortDateString)
         End If
-        doc.FormFieldSetValue("LibelleAppelCotis", entrLibAppelCotis)
+        doc.FormFieldSetValue("LibelleAppelCotis", libAppelCotis)
         doc.FormFieldSetValue("NbDocCirc", cotis.NombreDocumentCirculationOC.ToNumberString)
         Dim txtInfoDernierRecens As String
         If cotis.AnneeRecensementOC Is Nothing Then

@@ -75,22 +75,22 @@ Friend NotInheritable Class Doc_Lettre_Cotis_OvineCaprine_FenbeLor_Rappel
         Dim cheptel As String = fact.Tiers.FormattedNumeroTiers
         If fact.EditionAppelCotisation Is Nothing Then Throw New InvalidOperationException("Aucun historique d'édition n'a été trouvé pour la facture ID={0}.".ToFormatInvariant(fact.IdFacture))
         Dim dt As Date
-        Dim ran As Byte
+        Dim rang As Byte
         ' A duplicate reuses the stored date and rank so it reproduces the reminder already
         ' sent. Otherwise the rank is one above the last follow-up: last rank 1 gives rank 2,
         ' printed "2ème". CByte throws OverflowException past 255.
         If e.ModeEdition = ModeEditionDocument.Dupliquer Then
             dt = e.EditHistoView.DateHeureEdition
-            ran = e.EditHistoView.Rang
+            rang = e.EditHistoView.Rang
         Else
             dt = Date.Now
-            ran = CByte(fact.EditionAppelCotisation.DernierSuivi.Rang + 1)
+            rang = CByte(fact.EditionAppelCotisation.DernierSuivi.Rang + 1)
         End If
         Dim doc As WordDocument = e.Document
         doc.FormFieldSetValue("Annee", fact.Annee.Notation4Chiffres)
-        doc.FormFieldSetValue("Rang", "{0}".ToFormatInvariant(ran))
+        doc.FormFieldSetValue("Rang", "{0}".ToFormatInvariant(rang))
         ' French ordinal suffix: "er" only for rank 1, "ème" for every other rank.
-        If ran = 1 Then
+        If rang = 1 Then
             doc.FormFieldSetValue("Indice", "er")
         Else
             doc.FormFieldSetValue("Indice", "ème")
@@ -102,12 +102,12 @@ Friend NotInheritable Class Doc_Lettre_Cotis_OvineCaprine_FenbeLor_Rappel
         doc.FormFieldSetValue("DtEdition", dt.ToShortDateString)
         doc.FormFieldSetValue("Annee1", fact.Annee.Notation4Chiffres)
         Dim suivis As EditHistoSuiviFactCollection = fact.EditionAppelCotisation.Suivis
-        Dim listeemploye As EditHistoSuiviFactCollection
+        Dim collSuivis As EditHistoSuiviFactCollection
         ' Sorted by rank so the history reads in sending order. Rank 0 is the original call, 1
         ' the first reminder, and higher ranks are later reminders.
-        listeemploye = EditHistoSuiviFactCollection.NewInstance(suivis.OrderBy(Function(suiv As EditHistoSuiviFact) CType(suiv.Rang, Byte)))
+        collSuivis = EditHistoSuiviFactCollection.NewInstance(suivis.OrderBy(Function(suiv As EditHistoSuiviFact) CType(suiv.Rang, Byte)))
         Dim sb As New StringBuilder()
-        For Each suivi As IEditHistoSuivi In listeemploye
+        For Each suivi As IEditHistoSuivi In collSuivis
             If suivi.Rang = 0 Then
                 sb.Append(suivi.DateHeureEdition.ToShortDateString)
             ElseIf suivi.Rang = 1 Then
@@ -115,17 +115,17 @@ Friend NotInheritable Class Doc_Lettre_Cotis_OvineCaprine_FenbeLor_Rappel
             Else
                 sb.Append(" et le " & suivi.DateHeureEdition.ToShortDateString)
             End If
-            ' Stops at the send just before this reminder. With ran = 2 and ranks 0 to 3
-            ' recorded, only ranks 0 and 1 are listed. If no rank equals ran - 1, every send
+            ' Stops at the send just before this reminder. With rang = 2 and ranks 0 to 3
+            ' recorded, only ranks 0 and 1 are listed. If no rank equals rang - 1, every send
             ' is listed.
-            If suivi.Rang = ran - 1 Then
+            If suivi.Rang = rang - 1 Then
                 Exit For
             End If
         Next
         doc.FormFieldSetValue("ListeEnvois", sb.ToString())
         ' The payment deadline is counted from the letter date, with a delay that depends on
         ' the reminder rank.
-        doc.FormFieldSetValue("DtLimite1", dt.AddDays(Cotisation.DonneDelaiPaiementRappel(ran)).ToShortDateString)
+        doc.FormFieldSetValue("DtLimite1", dt.AddDays(Cotisation.DonneDelaiPaiementRappel(rang)).ToShortDateString)
         doc.FormFieldSetValue("SommeAPayer", fact.RestePayer.ToCurrencyString(2))
     End Sub
     Protected Overrides Sub OnDocumentResetWrittenData(ByVal e As DocumentWriteDataEventArgs(Of Cotisation, WordDocument))
