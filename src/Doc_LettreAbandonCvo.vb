@@ -61,7 +61,6 @@ Friend NotInheritable Class Doc_LettreAbandonCvo
         Dim _typeCotisation As TypeCotisation
         Dim _cotisationAtm As Cotisation
         Dim _cheptel As String
-        Dim _lacvo As String
         Dim _dateEdition As DateTime
         Dim _montantTotal As Decimal
 

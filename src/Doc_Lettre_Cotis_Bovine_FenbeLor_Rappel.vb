@@ -117,7 +117,7 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_FenbeLor_Rappel
 		Dim tmpCollSuivis As EditHistoSuiviFactCollection = facture.EditionAppelCotisation.Suivis
 		' Sorted by rank so the sentence reads first mailing, then reminders in order.
 		Dim collSuivis As EditHistoSuiviFactCollection = EditHistoSuiviFactCollection.NewInstance(
-		 tmpCollSuivis.OrderBy(Function(suiv As EditHistoSuiviFact) DirectCast(DirectCast(suiv, IEditHistoSuivi).Rang, Byte)))
+		 tmpCollSuivis.OrderBy(Function(suiv As EditHistoSuiviFact) suiv.Rang))
 		Dim s As New StringBuilder
 		For Each suiv As IEditHistoSuivi In collSuivis
 			If (suiv.Rang = 0) Then

@@ -127,7 +127,7 @@ Friend NotInheritable Class Doc_Lettre_Cotis_Bovine_SansAvisPrel_FenbeLor
                 rangListeComplement += 1
             End If
             ' Complement 2 - Departement 68.
-            If (departement = 68) Then
+            If (departement = Departement.HautRhin) Then
                 listeComplement.Enqueue(("{0}." & vbTab & "Une information concernant la r�organisation du service identification.").ToFormatInvariant(rangListeComplement))
                 listeComplement.Enqueue("A partir du 10/02/2014, le service identification s'est r�organis� et de nouveaux interlocuteurs sont � votre dispositon.")
                 listeComplement.Enqueue("Le courrier ci-joint vous pr�cise tous les d�tails de cette r�organisation. Merci d'en prendre bonne note.")

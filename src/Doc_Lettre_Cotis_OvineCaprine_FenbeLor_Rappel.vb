@@ -105,7 +105,7 @@ Friend NotInheritable Class Doc_Lettre_Cotis_OvineCaprine_FenbeLor_Rappel
         Dim collSuivis As EditHistoSuiviFactCollection
         ' Sorted by rank so the history reads in sending order. Rank 0 is the original call, 1
         ' the first reminder, and higher ranks are later reminders.
-        collSuivis = EditHistoSuiviFactCollection.NewInstance(suivis.OrderBy(Function(suiv As EditHistoSuiviFact) CType(suiv.Rang, Byte)))
+        collSuivis = EditHistoSuiviFactCollection.NewInstance(suivis.OrderBy(Function(suiv As EditHistoSuiviFact) suiv.Rang))
         Dim sb As New StringBuilder()
         For Each suivi As IEditHistoSuivi In collSuivis
             If suivi.Rang = 0 Then
